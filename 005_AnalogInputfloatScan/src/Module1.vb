@@ -5,7 +5,7 @@ Imports HSDAQNet.HSIO				'Namespace for subVI high level analog
 Imports HSDAQNet.ErrHandling		'Namespace for Error handling function
 Imports HSDAQNet.Config			'Namespace for Gain/Offset Table
 Imports HSDAQNet.Sys				'Namespace for Device create and get info function
-Imports HSDAQNet.Diagitial		'Namespace for digital usage
+Imports HSDAQNet.IO			'Namespace for digital usage
 
 Module Module1
 	Public Function IsIP(ByVal ip As String) As Boolean

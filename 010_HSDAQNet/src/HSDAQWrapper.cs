@@ -90,6 +90,140 @@ namespace HSDAQNet {
         }
     }
 
+    /// <summary>
+    /// Text conversions for the native calls: text goes in as NUL-terminated ANSI bytes and comes
+    /// back as UTF-16LE characters in a buffer that native code fills.
+    /// </summary>
+    public class MISC {
+        public static string WideString(byte[] buffer)
+        {
+            string text = System.Text.Encoding.Unicode.GetString(buffer);
+            // The text ends at the first NUL; what follows it is unused buffer.
+            int end = text.IndexOf('\0');
+            return end < 0 ? text : text.Substring(0, end);
+        }
+
+        public static byte[] AnsiString(string text)
+        {
+            return System.Text.Encoding.Default.GetBytes(text + "\0");
+        }
+    }
+
+    public class ErrHandling {
+        /// <summary>
+        /// The ErrCode of the last native call that failed.
+        /// </summary>
+        [DllImport("HSDAQ.dll", EntryPoint = "HS_GetLastError")]
+        public static extern uint GetLastError();
+    }
+
+    /// <summary>
+    /// Analog input scan. Counts are in values; a scan is one value from each scanned channel.
+    /// </summary>
+    public class HSIO {
+        [DllImport("HSDAQ.dll", EntryPoint = "HS_SetAIScanParam")]
+        public static extern bool HS_SetAIScanParam(IntPtr hobj, short chCnt, short gain, short trigMode, int sampleRate, uint targetCnt, short DataTransMethod, short AutoRun);
+        [DllImport("HSDAQ.dll", EntryPoint = "HS_GetAIScanParam")]
+        public static extern bool HS_GetAIScanParam(IntPtr hobj, ref short chCnt, ref short gain, ref short trigMode, ref int sampleRate, ref uint targetCnt, ref short DataTransMethod, ref short AutoRun);
+        [DllImport("HSDAQ.dll", EntryPoint = "HS_StartAIScan")]
+        public static extern bool HS_StartAIScan(IntPtr hobj);
+        [DllImport("HSDAQ.dll", EntryPoint = "HS_StopAIScan")]
+        public static extern bool HS_StopAIScan(IntPtr hobj);
+        [DllImport("HSDAQ.dll", EntryPoint = "HS_GetAIBufferStatus")]
+        public static extern bool HS_GetAIBufferStatus(IntPtr hobj, ref ushort BufferStatus, ref uint dataCount);
+        [DllImport("HSDAQ.dll", EntryPoint = "HS_GetAIBuffer")]
+        public static extern uint HS_GetAIBuffer(IntPtr hobj, float[] buffer, uint count);
+        [DllImport("HSDAQ.dll", EntryPoint = "HS_GetTotalSamplingStatus")]
+        public static extern bool HS_GetTotalSamplingStatus(IntPtr hobj, ref uint totalCount, ref uint status);
+        [DllImport("HSDAQ.dll", EntryPoint = "HS_SetAIAnalogTriggerParam")]
+        public static extern bool HS_SetAIAnalogTriggerParam(IntPtr hobj, short chMask, byte[] ranges, float[] levels, float[] hysteresis, short chCnt, uint delayCount, uint scans, int reserved);
+    }
+
+    public class Config {
+        [DllImport("HSDAQ.dll", EntryPoint = "HS_ReadGainOffset")]
+        public static extern bool HS_ReadGainOffset(IntPtr hobj, int ch, int gainCode, ref ushort gain, ref short offset);
+        /// <summary>
+        /// code is a ConfigCode value.
+        /// </summary>
+        [DllImport("HSDAQ.dll", EntryPoint = "HS_SetConfig")]
+        public static extern bool HS_SetConfig(IntPtr hobj, int code, int ch, int value);
+        [DllImport("HSDAQ.dll", EntryPoint = "HS_GetConfig")]
+        public static extern bool HS_GetConfig(IntPtr hobj, int code, int ch, ref int value);
+    }
+
+    public class IO {
+        [DllImport("HSDAQ.dll", EntryPoint = "HS_ReadDIO")]
+        public static extern bool ReadDIO(IntPtr hobj, ref ulong DI, ref ulong DO);
+        [DllImport("HSDAQ.dll", EntryPoint = "HS_WriteDO")]
+        public static extern bool WriteDO(IntPtr hobj, ulong DO);
+    }
+
+    /// <summary>
+    /// The device's data logger and its log files. Handles from HS_LogFile_Open_byIndex must be
+    /// freed with HS_LogFile_Close.
+    /// </summary>
+    public class DATALOG {
+        [DllImport("HSDAQ.dll", EntryPoint = "HS_StartLogger")]
+        public static extern bool HS_StartLogger(IntPtr hobj, byte[] folder, int fileCount, int fileType);
+        [DllImport("HSDAQ.dll", EntryPoint = "HS_StopLogger")]
+        public static extern bool HS_StopLogger(IntPtr hobj);
+        [DllImport("HSDAQ.dll", EntryPoint = "HS_GetAllLogFiles")]
+        public static extern int HS_GetAllLogFiles(byte[] folder, int fileType);
+        [DllImport("HSDAQ.dll", EntryPoint = "HS_LogFile_Open_byIndex")]
+        public static extern IntPtr HS_LogFile_Open_byIndex(int index, byte[] path);
+        [DllImport("HSDAQ.dll", EntryPoint = "HS_LogFile_Close")]
+        public static extern bool HS_LogFile_Close(IntPtr hlog);
+        [DllImport("HSDAQ.dll", EntryPoint = "HS_GetLogFile_AIScanConfigInfo")]
+        public static extern bool HS_GetLogFile_AIScanConfigInfo(IntPtr hlog, ref short chCnt, ref short gain, ref short trigMode, ref int sampleRate, ref short DataTransMethod, ref short AutoRun);
+        [DllImport("HSDAQ.dll", EntryPoint = "HS_GetLogFile_GainOffset")]
+        public static extern bool HS_GetLogFile_GainOffset(IntPtr hlog, int ch, int gainCode, ref ushort gain, ref short offset);
+        [DllImport("HSDAQ.dll", EntryPoint = "HS_GetLogFileInfo")]
+        public static extern bool HS_GetLogFileInfo(IntPtr hlog, byte[] fileName, ref uint fileSize, ref int fileType, ref int DataTransMethod);
+        [DllImport("HSDAQ.dll", EntryPoint = "HS_GetLogFile_AIScanSampleInfo")]
+        public static extern bool HS_GetLogFile_AIScanSampleInfo(IntPtr hlog, ref uint sampleCount, byte[] dataTime, byte[] startTime);
+        [DllImport("HSDAQ.dll", EntryPoint = "HS_GetLogFile_AIData")]
+        public static extern uint HS_GetLogFile_AIData(IntPtr hlog, uint start, uint count, float[] data);
+        [DllImport("HSDAQ.dll", EntryPoint = "HS_GetLogFile_AIDataHex")]
+        public static extern uint HS_GetLogFile_AIDataHex(IntPtr hlog, uint start, uint count, int[] data);
+
+        public static bool HS_StartLogger(IntPtr hobj, string folder, int fileCount, int fileType)
+        {
+            return HS_StartLogger(hobj, MISC.AnsiString(folder), fileCount, fileType);
+        }
+
+        public static int HS_GetAllLogFiles(string folder, int fileType)
+        {
+            return HS_GetAllLogFiles(MISC.AnsiString(folder), fileType);
+        }
+
+        public static IntPtr HS_LogFile_Open_byIndex(int index, ref string path)
+        {
+            // 0x400 bytes holds a path of up to 511 two-byte characters.
+            byte[] buffer = new byte[0x400];
+            IntPtr hlog = HS_LogFile_Open_byIndex(index, buffer);
+            path = MISC.WideString(buffer);
+            return hlog;
+        }
+
+        public static bool HS_GetLogFileInfo(IntPtr hlog, ref string fileName, ref uint fileSize, ref int fileType, ref int DataTransMethod)
+        {
+            byte[] buffer = new byte[0x400];
+            bool ok = HS_GetLogFileInfo(hlog, buffer, ref fileSize, ref fileType, ref DataTransMethod);
+            fileName = MISC.WideString(buffer);
+            return ok;
+        }
+
+        public static bool HS_GetLogFile_AIScanSampleInfo(IntPtr hlog, ref uint sampleCount, ref string dataTime, ref string startTime)
+        {
+            byte[] dataBuffer = new byte[0x80];
+            byte[] startBuffer = new byte[0x80];
+            bool ok = HS_GetLogFile_AIScanSampleInfo(hlog, ref sampleCount, dataBuffer, startBuffer);
+            dataTime = MISC.WideString(dataBuffer);
+            startTime = MISC.WideString(startBuffer);
+            return ok;
+        }
+    }
+
     public enum HSDAQIOPara
     {
         HSDAQ_CONNECT_TIMEOUT = 1,

@@ -6,7 +6,7 @@ namespace PETAR400_AI_Buffre_N_Sample.My
     {
         [System.Diagnostics.DebuggerNonUserCodeAttribute()]
         public MyApplication() : 
-                base(Microsoft.VisualBasic.ApplicationServices.AuthenticationMode.Windows)
+                base()
         {
         }
     }
