@@ -12,12 +12,17 @@
  *
  * The device's external trigger/clock input is wired to PWM channel 0 of the I-7088 that
  * stubs/PACNET stands in for; that stand-in hands its pulse trains over by HS_StandIn_PulseTrain.
+ *
+ * The data logger writes a scan into a log file of this stand-in's own format: a LogHeader, then
+ * the values, as 16-bit ADC codes (file type 0) or as float volts (file type 1).
  */
+#include <dirent.h>
 #include <math.h>
 #include <stdint.h>
 #include <stdio.h>
 #include <stdlib.h>
 #include <string.h>
+#include <sys/stat.h>
 #include <time.h>
 
 typedef int BOOL;
@@ -33,11 +38,31 @@ enum {
     ERR_IO_INT_MODE = 0x18006,
 };
 
-enum { MAX_CH = 8, CONFIG_CODES = 9, CONTINUOUS_CAPACITY = 1 << 22 };
+enum { MAX_CH = 8, CONFIG_CODES = 9, CONTINUOUS_CAPACITY = 1 << 22, PATH_CHARS = 512 };
 enum { STATUS_SCANNING = 1, STATUS_DONE = 4, STATUS_OVERFLOW = 8 };
+enum { LOG_WRITE_FAULT = 2, LOG_COMPLETE = 0x80 };
 
 static const double range_low[] = { -10, 0, -5, 0 };
 static const double range_high[] = { 10, 20, 5, 10 };
+
+typedef struct {
+    char magic[8];
+    int32_t fileType, fileCount;
+    int16_t chCnt, gain, trigMode, dataTransMethod, autoRun, unused;
+    int32_t sampleRate;
+    uint32_t targetCnt, count;
+    uint16_t calGain[MAX_CH];
+    int16_t calOffset[MAX_CH];
+    char startTime[32], lastTime[32];
+} LogHeader;
+
+static const char LOG_MAGIC[8] = "HSDAQLOG";
+
+typedef struct {
+    FILE *file;
+    LogHeader header;
+    char path[4096];
+} LogFile;
 
 typedef struct {
     int alive;
@@ -61,6 +86,11 @@ typedef struct {
     uint64_t pulseBase;
     double edge;
     int triggered, armed[MAX_CH];
+    /* the logger */
+    FILE *log;
+    LogHeader logHeader;
+    uint32_t logStatus;
+    double wallStart, lastT;
 } Device;
 
 /* The external input: pulse k (from 1) of the current train arrives at start + k / hz, up to
@@ -74,6 +104,10 @@ static struct {
 static uint32_t last_error;
 static Device **devices;
 static int device_count;
+static LogFile **logs;
+static int log_count;
+static char **listed;
+static int listed_count;
 
 static BOOL fail(uint32_t code)
 {
@@ -153,8 +187,37 @@ static double pulse_time(uint64_t k)
     return k > wire.before ? wire.start + (k - wire.before) / wire.hz : now();
 }
 
+static void calibration(int ch, int gainCode, unsigned short *gain, short *offset)
+{
+    *gain = (unsigned short)(32768 + 37 * ch + 101 * gainCode);
+    *offset = (short)(3 * ch - 7 + 2 * gainCode);
+}
+
+/* Local wall-clock time as text, to the millisecond. */
+static void clock_text(double seconds, char *out, size_t size)
+{
+    time_t whole = (time_t)seconds;
+    struct tm local;
+    localtime_r(&whole, &local);
+    size_t n = strftime(out, size, "%Y/%m/%d %H:%M:%S", &local);
+    snprintf(out + n, size - n, ".%03d", (int)((seconds - whole) * 1000));
+}
+
+static void close_log(Device *d)
+{
+    if (!d->log)
+        return;
+    d->logHeader.count = d->total;
+    clock_text(d->wallStart + (d->lastT - d->t0), d->logHeader.lastTime, sizeof d->logHeader.lastTime);
+    if (fseek(d->log, 0, SEEK_SET) || fwrite(&d->logHeader, sizeof d->logHeader, 1, d->log) != 1)
+        d->logStatus |= LOG_WRITE_FAULT;
+    fclose(d->log);
+    d->log = NULL;
+}
+
 static void reset(Device *d)
 {
+    close_log(d);
     free(d->ring);
     memset(d, 0, sizeof *d);
     d->alive = 1;
@@ -166,6 +229,8 @@ static void complete(Device *d)
 {
     d->running = 0;
     d->status = STATUS_DONE;
+    if (d->log && fflush(d->log))
+        d->logStatus |= LOG_WRITE_FAULT;
 }
 
 /* Pre-trigger (mode 3) completes once triggered with a full buffer; other scans at targetCnt. */
@@ -176,9 +241,17 @@ static int done(const Device *d)
     return d->targetCnt && d->total >= d->targetCnt;
 }
 
-static void deliver(Device *d, float v)
+static void deliver(Device *d, float v, double t)
 {
-    if (d->count == d->capacity) {
+    if (d->log) {
+        double low = range_low[d->gain], high = range_high[d->gain];
+        uint16_t code = (uint16_t)lround((v - low) / (high - low) * 65535);
+        if (d->logHeader.fileType == 0 ? fwrite(&code, sizeof code, 1, d->log) != 1 : fwrite(&v, sizeof v, 1, d->log) != 1) {
+            d->logStatus |= LOG_WRITE_FAULT;
+            return;
+        }
+        d->lastT = t;
+    } else if (d->count == d->capacity) {
         if (d->trigMode != 3) {
             d->status |= STATUS_OVERFLOW;
             return;
@@ -187,8 +260,8 @@ static void deliver(Device *d, float v)
         d->head = (d->head + 1) % d->capacity;
         d->count--;
     }
-    d->ring[(d->head + d->count) % d->capacity] = v;
-    d->count++;
+    if (!d->log)
+        d->ring[(d->head + d->count++) % d->capacity] = v;
     d->total++;
     if (done(d))
         complete(d);
@@ -217,7 +290,7 @@ static void scan(Device *d, double t)
         return;
     }
     for (int ch = 0; ch < d->chCnt && d->running; ch++)
-        deliver(d, v[ch]);
+        deliver(d, v[ch], t);
 }
 
 /* Brings the running scan up to the present. */
@@ -370,11 +443,8 @@ BOOL HS_GetAIScanParam(void *handle, short *chCnt, short *gain, short *trigMode,
     return 1;
 }
 
-BOOL HS_StartAIScan(void *handle)
+static BOOL start(Device *d)
 {
-    Device *d = device(handle);
-    if (!d)
-        return 0;
     uint32_t capacity = d->targetCnt ? d->targetCnt : CONTINUOUS_CAPACITY;
     float *ring = realloc(d->ring, capacity * sizeof *ring);
     if (!ring)
@@ -391,6 +461,12 @@ BOOL HS_StartAIScan(void *handle)
     d->running = 1;
     d->status = STATUS_SCANNING;
     return 1;
+}
+
+BOOL HS_StartAIScan(void *handle)
+{
+    Device *d = device(handle);
+    return d && start(d);
 }
 
 BOOL HS_StopAIScan(void *handle)
@@ -437,7 +513,7 @@ BOOL HS_GetTotalSamplingStatus(void *handle, uint32_t *total, uint32_t *status)
         return 0;
     advance(d);
     *total = d->total;
-    *status = 0;
+    *status = d->logStatus | (d->targetCnt && d->total >= d->targetCnt ? LOG_COMPLETE : 0);
     return 1;
 }
 
@@ -468,8 +544,7 @@ BOOL HS_ReadGainOffset(void *handle, int ch, int gainCode, unsigned short *gain,
         return fail(ERR_IO_CHANNEL);
     if (gainCode < 0 || gainCode > 3)
         return fail(ERR_IO_GAIN);
-    *gain = (unsigned short)(32768 + 37 * ch + 101 * gainCode);
-    *offset = (short)(3 * ch - 7 + 2 * gainCode);
+    calibration(ch, gainCode, gain, offset);
     return 1;
 }
 
@@ -514,60 +589,238 @@ BOOL HS_WriteDO(void *handle, uint64_t value)
     return 1;
 }
 
-/* The data logger: not simulated yet. */
+/* Starts a scan as HS_StartAIScan would and writes its values into a new log file in folder.
+   fileCount is recorded in the file, nothing more. */
 BOOL HS_StartLogger(void *handle, const char *folder, int fileCount, int fileType)
 {
-    return device(handle) ? fail(ERR_FUNCTION_NOT_SUPPORT) : 0;
+    Device *d = device(handle);
+    if (!d)
+        return 0;
+    if (fileType != 0 && fileType != 1)
+        return fail(ERR_INVALID_PARAMETER);
+    close_log(d);
+    struct timespec wall;
+    clock_gettime(CLOCK_REALTIME, &wall);
+    LogHeader *h = &d->logHeader;
+    memset(h, 0, sizeof *h);
+    memcpy(h->magic, LOG_MAGIC, sizeof h->magic);
+    h->fileType = fileType;
+    h->fileCount = fileCount;
+    h->chCnt = d->chCnt;
+    h->gain = d->gain;
+    h->trigMode = d->trigMode;
+    h->dataTransMethod = d->dataTransMethod;
+    h->autoRun = d->autoRun;
+    h->sampleRate = d->sampleRate;
+    h->targetCnt = d->targetCnt;
+    for (int ch = 0; ch < MAX_CH; ch++)
+        calibration(ch, d->gain, &h->calGain[ch], &h->calOffset[ch]);
+    d->wallStart = wall.tv_sec + wall.tv_nsec * 1e-9;
+    clock_text(d->wallStart, h->startTime, sizeof h->startTime);
+    char stamp[32], path[4096];
+    strftime(stamp, sizeof stamp, "%Y%m%d_%H%M%S", localtime(&wall.tv_sec));
+    for (int n = 0; !d->log && n < 1000; n++) {
+        snprintf(path, sizeof path, "%s/AI_%s_%03ld_%d.log", folder, stamp, wall.tv_nsec / 1000000, n);
+        d->log = fopen(path, "wbx");
+    }
+    if (!d->log)
+        return fail(ERR_INVALID_PARAMETER);
+    d->logStatus = 0;
+    int written = fwrite(h, sizeof *h, 1, d->log) == 1;
+    if (!written || !start(d)) {
+        fclose(d->log);
+        d->log = NULL;
+        remove(path);
+        return written ? 0 : fail(ERR_INVALID_PARAMETER);
+    }
+    d->lastT = d->t0;
+    return 1;
 }
 
+/* Ends the scan and closes the file, so that it records its final count. */
 BOOL HS_StopLogger(void *handle)
 {
-    return device(handle) ? fail(ERR_FUNCTION_NOT_SUPPORT) : 0;
+    Device *d = device(handle);
+    if (!d)
+        return 0;
+    advance(d);
+    close_log(d);
+    stop(d);
+    return 1;
 }
 
+static int read_header(const char *path, LogHeader *h, FILE **keep)
+{
+    FILE *f = fopen(path, "rb");
+    if (!f)
+        return 0;
+    int ok = fread(h, sizeof *h, 1, f) == 1 && !memcmp(h->magic, LOG_MAGIC, sizeof h->magic);
+    if (ok && keep)
+        *keep = f;
+    else
+        fclose(f);
+    return ok;
+}
+
+static int oldest_first(const void *a, const void *b)
+{
+    const char *x = *(char *const *)a, *y = *(char *const *)b;
+    LogHeader hx, hy;
+    read_header(x, &hx, NULL);
+    read_header(y, &hy, NULL);
+    int c = strcmp(hx.startTime, hy.startTime);
+    return c ? c : strcmp(x, y);
+}
+
+/* Lists the log files of fileType in folder, oldest first, for HS_LogFile_Open_byIndex. */
 int HS_GetAllLogFiles(const char *folder, int fileType)
 {
-    return fail(ERR_FUNCTION_NOT_SUPPORT);
+    for (int i = 0; i < listed_count; i++)
+        free(listed[i]);
+    listed_count = 0;
+    DIR *dir = opendir(folder);
+    if (!dir)
+        return fail(ERR_INVALID_PARAMETER);
+    struct dirent *entry;
+    while ((entry = readdir(dir))) {
+        char path[4096];
+        struct stat st;
+        LogHeader h;
+        snprintf(path, sizeof path, "%s/%s", folder, entry->d_name);
+        if (stat(path, &st) || !S_ISREG(st.st_mode) || !read_header(path, &h, NULL) || h.fileType != fileType)
+            continue;
+        char **grown = realloc(listed, (listed_count + 1) * sizeof *listed);
+        if (!grown)
+            break;
+        listed = grown;
+        listed[listed_count++] = strdup(path);
+    }
+    closedir(dir);
+    qsort(listed, listed_count, sizeof *listed, oldest_first);
+    return listed_count;
 }
 
 void *HS_LogFile_Open_byIndex(int index, void *path)
 {
-    fail(ERR_FUNCTION_NOT_SUPPORT);
+    LogFile *log = calloc(1, sizeof *log);
+    LogFile **grown = realloc(logs, (log_count + 1) * sizeof *logs);
+    if (grown)
+        logs = grown;
+    if (index < 0 || index >= listed_count || !log || !grown || !read_header(listed[index], &log->header, &log->file)) {
+        free(log);
+        fail(ERR_INVALID_PARAMETER);
+        return NULL;
+    }
+    snprintf(log->path, sizeof log->path, "%s", listed[index]);
+    wide(path, log->path, PATH_CHARS);
+    logs[log_count++] = log;
+    return log;
+}
+
+static LogFile *log_file(void *handle)
+{
+    for (int i = 0; i < log_count; i++)
+        if (logs[i] == handle)
+            return logs[i];
+    fail(ERR_INVALID_HANDLE_VALUE);
     return NULL;
 }
 
-BOOL HS_LogFile_Close(void *log)
+BOOL HS_LogFile_Close(void *handle)
 {
-    return fail(ERR_INVALID_HANDLE_VALUE);
+    LogFile *log = log_file(handle);
+    if (!log)
+        return 0;
+    for (int i = 0; i < log_count; i++)
+        if (logs[i] == log)
+            logs[i] = logs[--log_count];
+    fclose(log->file);
+    free(log);
+    return 1;
 }
 
-BOOL HS_GetLogFile_AIScanConfigInfo(void *log, short *chCnt, short *gain, short *trigMode, int *sampleRate,
+BOOL HS_GetLogFile_AIScanConfigInfo(void *handle, short *chCnt, short *gain, short *trigMode, int *sampleRate,
                                     short *dataTransMethod, short *autoRun)
 {
-    return fail(ERR_INVALID_HANDLE_VALUE);
+    LogFile *log = log_file(handle);
+    if (!log)
+        return 0;
+    *chCnt = log->header.chCnt;
+    *gain = log->header.gain;
+    *trigMode = log->header.trigMode;
+    *sampleRate = log->header.sampleRate;
+    *dataTransMethod = log->header.dataTransMethod;
+    *autoRun = log->header.autoRun;
+    return 1;
 }
 
-BOOL HS_GetLogFile_GainOffset(void *log, int ch, int gainCode, unsigned short *gain, short *offset)
+/* The calibration that the file holds, for the scan's gain. */
+BOOL HS_GetLogFile_GainOffset(void *handle, int ch, int gainCode, unsigned short *gain, short *offset)
 {
-    return fail(ERR_INVALID_HANDLE_VALUE);
+    LogFile *log = log_file(handle);
+    if (!log)
+        return 0;
+    if (ch < 0 || ch >= MAX_CH)
+        return fail(ERR_IO_CHANNEL);
+    if (gainCode != log->header.gain)
+        return fail(ERR_IO_GAIN);
+    *gain = log->header.calGain[ch];
+    *offset = log->header.calOffset[ch];
+    return 1;
 }
 
-BOOL HS_GetLogFileInfo(void *log, void *name, uint32_t *size, int *fileType, int *dataTransMethod)
+BOOL HS_GetLogFileInfo(void *handle, void *name, uint32_t *size, int *fileType, int *dataTransMethod)
 {
-    return fail(ERR_INVALID_HANDLE_VALUE);
+    LogFile *log = log_file(handle);
+    struct stat st;
+    if (!log || fstat(fileno(log->file), &st))
+        return 0;
+    const char *base = strrchr(log->path, '/');
+    wide(name, base ? base + 1 : log->path, PATH_CHARS);
+    *size = (uint32_t)st.st_size;
+    *fileType = log->header.fileType;
+    *dataTransMethod = log->header.dataTransMethod;
+    return 1;
 }
 
-BOOL HS_GetLogFile_AIScanSampleInfo(void *log, uint32_t *count, void *dataTime, void *startTime)
+BOOL HS_GetLogFile_AIScanSampleInfo(void *handle, uint32_t *count, void *dataTime, void *startTime)
 {
-    return fail(ERR_INVALID_HANDLE_VALUE);
+    LogFile *log = log_file(handle);
+    if (!log)
+        return 0;
+    *count = log->header.count;
+    wide(dataTime, log->header.lastTime, 64);
+    wide(startTime, log->header.startTime, 64);
+    return 1;
 }
 
-uint32_t HS_GetLogFile_AIData(void *log, uint32_t start, uint32_t count, float *data)
+/* Reads up to count values of size bytes from index start of a log file of fileType. */
+static uint32_t read_values(void *handle, int fileType, uint32_t start, uint32_t count, void *data, size_t size)
 {
-    return fail(ERR_INVALID_HANDLE_VALUE);
+    LogFile *log = log_file(handle);
+    if (!log)
+        return 0;
+    if (log->header.fileType != fileType)
+        return fail(ERR_FUNCTION_NOT_SUPPORT);
+    if (start >= log->header.count)
+        return 0;
+    if (count > log->header.count - start)
+        count = log->header.count - start;
+    if (fseek(log->file, (long)(sizeof log->header + (size_t)start * size), SEEK_SET))
+        return 0;
+    return (uint32_t)fread(data, size, count, log->file);
 }
 
-uint32_t HS_GetLogFile_AIDataHex(void *log, uint32_t start, uint32_t count, int *data)
+uint32_t HS_GetLogFile_AIData(void *handle, uint32_t start, uint32_t count, float *data)
 {
-    return fail(ERR_INVALID_HANDLE_VALUE);
+    return read_values(handle, 1, start, count, data, sizeof *data);
+}
+
+/* The codes are kept as 16 bits and widened in place, from the last. */
+uint32_t HS_GetLogFile_AIDataHex(void *handle, uint32_t start, uint32_t count, int *data)
+{
+    uint32_t n = read_values(handle, 0, start, count, data, sizeof(uint16_t));
+    for (uint32_t i = n; i-- > 0;)
+        data[i] = ((uint16_t *)data)[i];
+    return n;
 }
