@@ -1,0 +1,119 @@
+using System;
+using System.Diagnostics;
+using System.IO;
+using System.Text;
+using System.Text.RegularExpressions;
+using System.Threading;
+
+namespace ProgramTests
+{
+    /// <summary>
+    /// Runs a built program as a user does: under mono in a pseudo-terminal made by script(1), in a
+    /// working folder of its own, reading what it prints and typing at it.
+    /// </summary>
+    public sealed class Terminal : IDisposable
+    {
+        readonly Process process;
+        readonly StringBuilder output = new StringBuilder();
+        readonly bool ownsFolder;
+        public readonly string Folder;
+
+        /// <param name="folder">The working folder; a new empty one where null.</param>
+        public Terminal(string program, string folder = null)
+        {
+            ownsFolder = folder == null;
+            Folder = folder ?? Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())).FullName;
+            string exe = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, program);
+            var info = new ProcessStartInfo("script", "-qfec \"mono '" + exe + "'\" /dev/null")
+            {
+                WorkingDirectory = Folder,
+                UseShellExecute = false,
+                RedirectStandardInput = true,
+                RedirectStandardOutput = true,
+            };
+            info.EnvironmentVariables["TERM"] = "xterm";
+            process = Process.Start(info);
+            new Thread(Read) { IsBackground = true }.Start();
+        }
+
+        // Mono's console asks the terminal where its cursor is and waits for the answer.
+        const string CursorQuery = "\x1b[6n";
+
+        void Read()
+        {
+            char[] buffer = new char[4096];
+            int n, answered = 0;
+            while ((n = process.StandardOutput.Read(buffer, 0, buffer.Length)) > 0)
+            {
+                string text;
+                lock (output)
+                {
+                    output.Append(buffer, 0, n);
+                    text = output.ToString();
+                }
+                for (int at; (at = text.IndexOf(CursorQuery, answered)) >= 0; answered = at + CursorQuery.Length)
+                {
+                    Type("\x1b[1;1R");
+                }
+            }
+        }
+
+        public string Output
+        {
+            get { lock (output) { return output.ToString(); } }
+        }
+
+        /// <summary>Waits until the program has printed text; returns all it printed.</summary>
+        public string WaitFor(string text, int seconds = 30)
+        {
+            DateTime deadline = DateTime.Now.AddSeconds(seconds);
+            while (!Output.Contains(text))
+            {
+                if (DateTime.Now > deadline)
+                {
+                    throw new TimeoutException("no \"" + text + "\" in:\n" + Output);
+                }
+                Thread.Sleep(20);
+            }
+            return Output;
+        }
+
+        public void Type(string keys)
+        {
+            lock (process)
+            {
+                process.StandardInput.Write(keys);
+                process.StandardInput.Flush();
+            }
+        }
+
+        /// <summary>Answers the IP prompt.</summary>
+        public void EnterIP(string ip = "127.0.0.1")
+        {
+            WaitFor("Please Enter IP!!");
+            Type(ip + "\n");
+        }
+
+        /// <summary>The lines printed, without carriage returns and terminal control sequences.</summary>
+        public string[] Lines()
+        {
+            return Regex.Split(Regex.Replace(Output, @"\x1b(\[[0-9;?]*[A-Za-z]|[=>])", ""), "\r*\n");
+        }
+
+        public void Dispose()
+        {
+            if (!process.HasExited)
+            {
+                Type("q");
+                if (!process.WaitForExit(3000))
+                {
+                    process.Kill();
+                }
+            }
+            if (ownsFolder)
+            {
+                Directory.Delete(Folder, true);
+            }
+        }
+    }
+}

@@ -1,0 +1,37 @@
+' The programs poll in tight loops; run one at a time so that each gets the machine.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+Public Class VBProgramTests
+
+    <Fact>
+    Public Sub Job5_ContinuousScanCountGrowsUntilQ()
+        Using t As New Terminal("AnalogInputfloatScan.exe")
+            t.EnterIP()
+            t.WaitFor("Press 'Q' to stop capturing data")
+            Threading.Thread.Sleep(1000)
+            t.Type("q")
+            Dim output As String = t.WaitFor("Press 'Q' to quit program")
+            Dim capture As String = output.Substring(output.IndexOf("Press 'Q' to stop capturing data"))
+            Dim counts = Regex.Matches(capture, "(\d+)\r").Cast(Of Match)().Select(Function(m) Long.Parse(m.Groups(1).Value)).ToList()
+            Dim read As Long = Long.Parse(Regex.Match(output, "AP total read = (\d+)").Groups(1).Value)
+            Assert.True(counts.Distinct().Count() > 1, "the count did not grow")
+            Assert.True(read > 0)
+            Assert.Equal(counts.Last(), read)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Job6_FourChannelLogIsReadBack()
+        Using t As New Terminal("PETAR400AILogNSample.exe")
+            t.EnterIP()
+            t.WaitFor("Press 'Q' to quit program")
+            Assert.Contains("AP total read = 4000", t.Lines())
+            Assert.Contains("0 ==> " & t.Folder & "/", t.Output)
+            Assert.Contains("Ch= 4,Gain= 0,", t.Output)
+            Assert.Contains("Samplecount= 4000,", t.Output)
+            Dim value As String = "-?\d+(\.\d+)?(E-?\d+)?"
+            Assert.Equal(10, t.Lines().Count(Function(l) Regex.IsMatch(l, "^" & value & "(," & value & "){3}$")))
+        End Using
+    End Sub
+
+End Class
