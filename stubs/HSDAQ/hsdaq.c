@@ -251,17 +251,18 @@ static void deliver(Device *d, float v, double t)
             return;
         }
         d->lastT = t;
-    } else if (d->count == d->capacity) {
-        if (d->trigMode != 3) {
-            d->status |= STATUS_OVERFLOW;
-            return;
+    } else {
+        if (d->count == d->capacity) {
+            if (d->trigMode != 3) {
+                d->status |= STATUS_OVERFLOW;
+                return;
+            }
+            /* pre-trigger keeps the newest values */
+            d->head = (d->head + 1) % d->capacity;
+            d->count--;
         }
-        /* pre-trigger keeps the newest values */
-        d->head = (d->head + 1) % d->capacity;
-        d->count--;
-    }
-    if (!d->log)
         d->ring[(d->head + d->count++) % d->capacity] = v;
+    }
     d->total++;
     if (done(d))
         complete(d);
