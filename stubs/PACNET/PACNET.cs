@@ -100,7 +100,7 @@ namespace PACNET
 
         static Channel Find(IntPtr handle, int slot, int ch)
         {
-            PWM.Channel[] channels;
+            Channel[] channels;
             if (!UART.ports.TryGetValue(handle, out channels))
             {
                 ErrHandling.Fail(ErrCode.InvalidHandle);
