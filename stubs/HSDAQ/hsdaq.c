@@ -106,7 +106,11 @@ static Device **devices;
 static int device_count;
 static LogFile **logs;
 static int log_count;
-static char **listed;
+/* The last listing of HS_GetAllLogFiles, with each file's start time to sort by. */
+static struct Listed {
+    char startTime[32];
+    char *path;
+} *listed;
 static int listed_count;
 
 static BOOL fail(uint32_t code)
@@ -665,19 +669,16 @@ static int read_header(const char *path, LogHeader *h, FILE **keep)
 
 static int oldest_first(const void *a, const void *b)
 {
-    const char *x = *(char *const *)a, *y = *(char *const *)b;
-    LogHeader hx, hy;
-    read_header(x, &hx, NULL);
-    read_header(y, &hy, NULL);
-    int c = strcmp(hx.startTime, hy.startTime);
-    return c ? c : strcmp(x, y);
+    const struct Listed *x = a, *y = b;
+    int c = strcmp(x->startTime, y->startTime);
+    return c ? c : strcmp(x->path, y->path);
 }
 
 /* Lists the log files of fileType in folder, oldest first, for HS_LogFile_Open_byIndex. */
 int HS_GetAllLogFiles(const char *folder, int fileType)
 {
     for (int i = 0; i < listed_count; i++)
-        free(listed[i]);
+        free(listed[i].path);
     listed_count = 0;
     DIR *dir = opendir(folder);
     if (!dir)
@@ -690,11 +691,12 @@ int HS_GetAllLogFiles(const char *folder, int fileType)
         snprintf(path, sizeof path, "%s/%s", folder, entry->d_name);
         if (stat(path, &st) || !S_ISREG(st.st_mode) || !read_header(path, &h, NULL) || h.fileType != fileType)
             continue;
-        char **grown = realloc(listed, (listed_count + 1) * sizeof *listed);
+        struct Listed *grown = realloc(listed, (listed_count + 1) * sizeof *listed);
         if (!grown)
             break;
         listed = grown;
-        listed[listed_count++] = strdup(path);
+        memcpy(listed[listed_count].startTime, h.startTime, sizeof h.startTime);
+        listed[listed_count++].path = strdup(path);
     }
     closedir(dir);
     qsort(listed, listed_count, sizeof *listed, oldest_first);
@@ -707,12 +709,12 @@ void *HS_LogFile_Open_byIndex(int index, void *path)
     LogFile **grown = realloc(logs, (log_count + 1) * sizeof *logs);
     if (grown)
         logs = grown;
-    if (index < 0 || index >= listed_count || !log || !grown || !read_header(listed[index], &log->header, &log->file)) {
+    if (index < 0 || index >= listed_count || !log || !grown || !read_header(listed[index].path, &log->header, &log->file)) {
         free(log);
         fail(ERR_INVALID_PARAMETER);
         return NULL;
     }
-    snprintf(log->path, sizeof log->path, "%s", listed[index]);
+    snprintf(log->path, sizeof log->path, "%s", listed[index].path);
     wide(path, log->path, PATH_CHARS);
     logs[log_count++] = log;
     return log;
