@@ -42,19 +42,22 @@ namespace ProgramTests
         void Read()
         {
             char[] buffer = new char[4096];
-            int n, answered = 0;
+            int n;
+            // The end of the last read, where a query split across two reads begins.
+            string pending = "";
             while ((n = process.StandardOutput.Read(buffer, 0, buffer.Length)) > 0)
             {
-                string text;
+                string chunk = new string(buffer, 0, n);
                 lock (output)
                 {
-                    output.Append(buffer, 0, n);
-                    text = output.ToString();
+                    output.Append(chunk);
                 }
-                for (int at; (at = text.IndexOf(CursorQuery, answered)) >= 0; answered = at + CursorQuery.Length)
+                string text = pending + chunk;
+                for (int at = text.IndexOf(CursorQuery); at >= 0; at = text.IndexOf(CursorQuery, at + CursorQuery.Length))
                 {
                     Type("\x1b[1;1R");
                 }
+                pending = text.Substring(Math.Max(0, text.Length - (CursorQuery.Length - 1)));
             }
         }
 
