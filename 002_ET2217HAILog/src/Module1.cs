@@ -103,6 +103,7 @@ namespace ET_2217H_AI_Log
                     if (!chk1)
                     {
                         Console.WriteLine("Error code2 0x" + HSDAQNet.ErrHandling.GetLastError().ToString("x8"));
+                        chk3 = true;
                     }
 
                     Console.WriteLine("Press 'Q' to stop capturing data");
@@ -134,9 +135,7 @@ namespace ET_2217H_AI_Log
                             chk3 = true;
                         }
 
-                        // Q is only read once at least one sample has arrived, so an earlier key
-                        // press stays buffered until then.
-                        if (total > 0 && Console.KeyAvailable)
+                        if (Console.KeyAvailable)
                         {
                             ConsoleKeyInfo key;
                             key = Console.ReadKey(true);

@@ -68,12 +68,14 @@ namespace Analog_Input_float_Scan_N_Sample {
             while (i <= 7);
             if (!flag2) {
                 Console.WriteLine("Error code1 0x" + ErrHandling.GetLastError().ToString("x8"));
+                Sys.HS_Device_Release(@ref);
             }
             else {
                 flag2 = HSIO.HS_StartAIScan(@ref);
-                // A failed start is reported but polling still follows.
+                // A failed start is reported and polling is skipped.
                 if (!flag2) {
                     Console.WriteLine("Error code2 0x" + ErrHandling.GetLastError().ToString("x8"));
+                    flag4 = true;
                 }
 
                 while (!flag4) {

@@ -110,6 +110,8 @@ namespace AI_Scan_N_Sample_PreTrigger
             if (bRetValue == false)
             {
                 Console.WriteLine("Error code1 0x" + HSDAQNet.ErrHandling.GetLastError().ToString("x8"));
+                HSDAQNet.Sys.HS_Device_Release(dHandle);
+                UART.Close(hCOM);
             }
             else
             {
@@ -117,11 +119,11 @@ namespace AI_Scan_N_Sample_PreTrigger
 
                 bRetValue = HSIO.HS_StartAIScan(dHandle);
 
-                // On failure the loop still runs, and it ends only by an error state or by
-                // reaching the count.
+                // On failure the loop is skipped.
                 if (bRetValue == false)
                 {
                     Console.WriteLine("Error code2 0x" + HSDAQNet.ErrHandling.GetLastError().ToString("x8"));
+                    bEnd = true;
                 }
 
                 Console.WriteLine("Press any key to trigger an external signal....");
@@ -168,8 +170,8 @@ namespace AI_Scan_N_Sample_PreTrigger
 
                     if (Console.KeyAvailable) // key pushed
                     {
-                        // KeyAvailable does not consume the key, so the key stays queued and the
-                        // trigger fires again on every later pass.
+                        // The key is read, so that one press fires the trigger once.
+                        Console.ReadKey(true);
                         Thread.Sleep(100);
                         // The port handle is only checked here, after a keypress, and the PWM
                         // calls below still run when it is -1.

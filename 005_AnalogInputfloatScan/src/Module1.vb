@@ -101,15 +101,17 @@ Module Module1
 		If bSts = 0 Then
 			Res = GetLastError()
 			WriteLine("Error code1 0x" + Res.ToString("x8"))
+			HS_Device_Release(sStramStart)
 		Else
 			'---------------------------------------------------------------------------
 			'Step 3. Start Continue Analog Input Procedure
 			'---------------------------------------------------------------------------
 			bSts = HS_StartAIScan(sStramStart)		'Input One Parameter only
-			' A failed start is reported, but the polling loop below still runs.
+			' A failed start is reported, and the polling loop below is skipped.
 			If bSts = 0 Then
 				Res = GetLastError()
 				WriteLine("Error code2 0x" + Res.ToString("x8"))
+				bStop = True
 			End If
 			WriteLine("Press 'Q' to stop capturing data")
 			While (bStop = 0)
@@ -124,14 +126,10 @@ Module Module1
 					WriteLine("BufferStatus Error<" & uiBufferPointer & ">," & dwBufPointer)
 					Exit While
 				End If
-				' Q is only checked once the buffer count is above zero, so a key pressed earlier
-				' stays queued until then.
-				If 0 < dwBufPointer Then
-					If System.Console.KeyAvailable Then
-						kpKeyInfo = System.Console.ReadKey(True)
-						If kpKeyInfo.Key = ConsoleKey.Q Then
-							Exit While
-						End If
+				If System.Console.KeyAvailable Then
+					kpKeyInfo = System.Console.ReadKey(True)
+					If kpKeyInfo.Key = ConsoleKey.Q Then
+						Exit While
 					End If
 				End If
 

@@ -94,11 +94,13 @@ Module Module1
         If bRet = False Then
             'If AI scan configuration is failed, skip the data logging
             Console.WriteLine("Error code1 0x" + ErrHandling.GetLastError().ToString("x8"))
+            Sys.HS_Device_Release(hDevice)
         Else
             bRet = DATALOG.HS_StartLogger(hDevice, fpAIFilePath, nTotalFileNum, nFileType)
             If bRet = False Then
-                'StartLogger() is failed
+                'StartLogger() is failed, so there is nothing to poll
                 Console.WriteLine("Error code2 0x" + ErrHandling.GetLastError().ToString("x8"))
+                bStopScan = True
             End If
             While bStopScan = False
                 'Program will call GetTotalSamplingStatus to get "how total samples were read"

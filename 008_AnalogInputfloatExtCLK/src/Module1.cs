@@ -113,6 +113,8 @@ namespace Analog_Input_float_Ext_CLK
             if (blRet == false)
             {
                 Console.WriteLine("Error code1 0x" + HSDAQNet.ErrHandling.GetLastError().ToString("x8"));
+                HSDAQNet.Sys.HS_Device_Release(hDevice);
+                PACNET.UART.Close(hCommHandle);
             }
             else
             {
@@ -126,7 +128,8 @@ namespace Analog_Input_float_Ext_CLK
                     Console.WriteLine("Error code2 0x" + HSDAQNet.ErrHandling.GetLastError().ToString("x8"));
                 }
                 Console.WriteLine("Press any key to trigger an external signal....");
-                bool flag = false;
+                // A failed start skips the polling.
+                bool flag = !blRet;
                 while (flag == false)
                 {
                     blRet = HSIO.HS_GetAIBufferStatus(hDevice, ref wNowBufferStatus, ref dwNowScanIdx);
@@ -152,10 +155,10 @@ namespace Analog_Input_float_Ext_CLK
                             flag = true;
                         }
                     }
-                    // Pressed keys are only checked here, never read. The key stays buffered, so
-                    // every poll while it is pending fires another pulse burst.
+                    // A pressed key is read, so that each press fires one pulse burst.
                     if (Console.KeyAvailable)
                     {
+                        Console.ReadKey(true);
                         Thread.Sleep(100);
                         uint dwError;
                         // A handle of -1 means the COM port failed to open. This only prints the

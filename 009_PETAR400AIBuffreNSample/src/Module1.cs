@@ -74,7 +74,7 @@ namespace PETAR400_AI_Buffre_N_Sample
             Console.WriteLine("HSDAQNet Ver= " + HSDAQNet.Sys.GetHSDAQNetVersion());
             Console.WriteLine("Firmware Ver= " + GetFirmwareVersion(hsDevice));
             // The scan is started only if these parameters were accepted. On failure the device is
-            // neither started nor released here.
+            // released without starting.
             readdone = HS_SetAIScanParam(hsDevice, Ch, GainCode, TRIG_MODE, TRIG_LEVEL, TARGET_CNT, ChBuf_Enable, ABort);
             // The values are read back after setting, so the printout shows what the device holds
             // rather than what was requested.
@@ -84,6 +84,7 @@ namespace PETAR400_AI_Buffre_N_Sample
             {
                 long error = ErrHandling.GetLastError();
                 Console.WriteLine("Error code1 0x" + error.ToString("x8"));
+                HS_Device_Release(hsDevice);
             }
             else
             {
@@ -92,6 +93,7 @@ namespace PETAR400_AI_Buffre_N_Sample
                 {
                     long error = ErrHandling.GetLastError();
                     Console.WriteLine("Error code2 0x" + error.ToString("x8"));
+                    Play2 = true;
                 }
                 while (!Play2)
                 {

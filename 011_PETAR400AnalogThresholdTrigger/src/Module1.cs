@@ -39,8 +39,8 @@ namespace PETAR400_Analog_Threshold_Trigger {
             }
 
             
-            // The handle from this call is used by every later device call. It is released only on
-            // the path where trigger setup succeeds.
+            // The handle from this call is used by every later device call. It is released at the
+            // end of either path.
             IntPtr ptr = Sys.HS_Device_Create(DeviceIP);
 
             Console.WriteLine("Module Name= " + (Sys.HS_GetModelName(ptr)).ToString());
@@ -96,10 +96,10 @@ namespace PETAR400_Analog_Threshold_Trigger {
                 {
                     Console.WriteLine("Error code2 0x" + ErrHandling.GetLastError().ToString("x8"));
                 }
-                // Loops until the buffer holds at least targetCnt samples. There is no timeout, so
-                // if the trigger never fires the loop polls forever, and a failing status call
-                // prints an error on every pass.
-                while (!(false == true))
+                // Once started, loops until the buffer holds at least targetCnt samples. There is no
+                // timeout, so if the trigger never fires the loop polls forever, and a failing status
+                // call prints an error on every pass.
+                else while (!(false == true))
                 {
                     b = HSIO.HS_GetAIBufferStatus(ptr, ref TargetFun, ref ReadCount);
                     if (!(b == false))
@@ -143,6 +143,7 @@ namespace PETAR400_Analog_Threshold_Trigger {
             }
             else {
                 Console.WriteLine("Error code1 0x" + ErrHandling.GetLastError().ToString("x8"));
+                Sys.HS_Device_Release(ptr);
             }
 
             

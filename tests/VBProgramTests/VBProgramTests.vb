@@ -34,4 +34,15 @@ Public Class VBProgramTests
         End Using
     End Sub
 
+    ' /proc takes no new files, not even from root, so the logger cannot start there.
+    <Fact>
+    Public Sub Job6_LoggerThatCannotStartIsNotWaitedFor()
+        Using t As New Terminal("PETAR400AILogNSample.exe", "/proc")
+            t.EnterIP()
+            Dim output As String = t.WaitFor("Press 'Q' to quit program")
+            Assert.Contains("Error code2 0x", output)
+            Assert.Contains("No File!!", output)
+        End Using
+    End Sub
+
 End Class
