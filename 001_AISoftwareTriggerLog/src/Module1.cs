@@ -112,6 +112,7 @@ namespace AI_SoftwareTrigger_Log
             if (Ret == false)
             {
                 Console.WriteLine("Error code1 0x" + ErrHandling.GetLastError().ToString("x8"));
+                Sys.HS_Device_Release(system);
             }
             else
             {
