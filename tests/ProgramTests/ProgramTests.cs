@@ -10,7 +10,7 @@ using Xunit;
 
 namespace ProgramTests
 {
-    static class Rows
+    public static class Rows
     {
         /// <summary>The printed lines that are rows of columns values matching value.</summary>
         public static string[][] Of(Terminal t, int columns, string value)

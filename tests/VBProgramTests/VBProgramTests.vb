@@ -29,8 +29,7 @@ Public Class VBProgramTests
             Assert.Contains("0 ==> " & t.Folder & "/", t.Output)
             Assert.Contains("Ch= 4,Gain= 0,", t.Output)
             Assert.Contains("Samplecount= 4000,", t.Output)
-            Dim value As String = "-?\d+(\.\d+)?(E-?\d+)?"
-            Assert.Equal(10, t.Lines().Count(Function(l) Regex.IsMatch(l, "^" & value & "(," & value & "){3}$")))
+            Assert.Equal(10, Rows.Of(t, 4, Rows.Float).Length)
         End Using
     End Sub
 
