@@ -17,6 +17,11 @@ namespace ProgramTests
         readonly StringBuilder output = new StringBuilder();
         readonly bool ownsFolder;
         public readonly string Folder;
+        // Kept by Read: the cursor queries answered and when the program last printed or was answered.
+        int answered;
+        DateTime lastOutput;
+        // The IP prompts answered so far.
+        int prompts;
 
         /// <param name="folder">The working folder; a new empty one where null.</param>
         public Terminal(string program, string folder = null)
@@ -51,11 +56,17 @@ namespace ProgramTests
                 lock (output)
                 {
                     output.Append(chunk);
+                    lastOutput = DateTime.Now;
                 }
                 string text = pending + chunk;
                 for (int at = text.IndexOf(CursorQuery); at >= 0; at = text.IndexOf(CursorQuery, at + CursorQuery.Length))
                 {
                     Type("\x1b[1;1R");
+                    lock (output)
+                    {
+                        answered++;
+                        lastOutput = DateTime.Now;
+                    }
                 }
                 pending = text.Substring(Math.Max(0, text.Length - (CursorQuery.Length - 1)));
             }
@@ -69,16 +80,23 @@ namespace ProgramTests
         /// <summary>Waits until the program has printed text; returns all it printed.</summary>
         public string WaitFor(string text, int seconds = 30)
         {
+            return Until(printed => printed.Contains(text), "\"" + text + "\"", seconds);
+        }
+
+        /// <summary>Waits until done holds for what the program has printed; returns that.</summary>
+        string Until(Func<string, bool> done, string what, int seconds)
+        {
             DateTime deadline = DateTime.Now.AddSeconds(seconds);
-            while (!Output.Contains(text))
+            string text;
+            while (!done(text = Output))
             {
                 if (DateTime.Now > deadline)
                 {
-                    throw new TimeoutException("no \"" + text + "\" in:\n" + Output);
+                    throw new TimeoutException("no " + what + " in:\n" + text);
                 }
                 Thread.Sleep(20);
             }
-            return Output;
+            return text;
         }
 
         public void Type(string keys)
@@ -90,10 +108,25 @@ namespace ProgramTests
             }
         }
 
-        /// <summary>Answers the IP prompt.</summary>
+        /// <summary>
+        /// Answers the next IP prompt once its ReadLine waits. Mono asks where the cursor is as
+        /// ReadLine starts, and the first time also before that; keys typed before the last answer
+        /// get mixed into it. So the keys wait until a query after the prompt and every query before
+        /// have been answered, and the program has then been quiet for a while.
+        /// </summary>
         public void EnterIP(string ip = "127.0.0.1")
         {
-            WaitFor("Please Enter IP!!");
+            prompts++;
+            Until(text =>
+            {
+                string[] afterPrompts = text.Split(new[] { "Please Enter IP!!" }, StringSplitOptions.None);
+                lock (output)
+                {
+                    return afterPrompts.Length > prompts && afterPrompts[prompts].Contains(CursorQuery)
+                        && answered == Regex.Matches(text, Regex.Escape(CursorQuery)).Count
+                        && DateTime.Now - lastOutput > TimeSpan.FromMilliseconds(250);
+                }
+            }, "IP prompt " + prompts + " waiting for input", 30);
             Type(ip + "\n");
         }
 
