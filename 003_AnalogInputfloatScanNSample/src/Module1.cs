@@ -15,16 +15,16 @@ namespace Analog_Input_float_Scan_N_Sample {
 
         [STAThread]
         public static void Main() {
-            IntPtr @ref;
+            IntPtr hDevice;
             string strIp = "";
-            bool flag = false;
-            bool flag2 = false;
-            bool flag3 = false;
-            bool flag4 = false;
+            bool validIp = false;
+            bool result = false;
+            bool ipEntered = false;
+            bool scanDone = false;
             ushort gain = 0;
             short offset = 0;
-            ushort[] array = new ushort[8];
-            short[] array2 = new short[8];
+            ushort[] gains = new ushort[8];
+            short[] offsets = new short[8];
             short analogInputChannel = 8;
             short analogInputGain = 0;
             short analogInputTriggerMode = 0;
@@ -33,78 +33,78 @@ namespace Analog_Input_float_Scan_N_Sample {
             short analogInputIsExtClock = 0;
             short analogInputEnableExtStart = 0;
             ushort bufferStatus = 0;
-            uint systemTickCount = 0;
+            uint dataCount = 0;
             uint nread;
-            while (!flag3) {
+            while (!ipEntered) {
                 Console.WriteLine("Please Enter IP!!");
                 strIp = Console.ReadLine();
-                flag = IsIP(strIp);
-                if (!flag) {
+                validIp = IsIP(strIp);
+                if (!validIp) {
                     Console.WriteLine("Please enter the correct IP");
                     continue;
                 }
-                flag3 = true;
+                ipEntered = true;
                 Thread.Sleep(100);
             }
 
-            @ref = Sys.HS_Device_Create(strIp);
+            hDevice = Sys.HS_Device_Create(strIp);
             Console.WriteLine("HSDAQ SDK Ver= " + Sys.GetSDKVersion().ToString());
-            Console.WriteLine("ET7H16 Firmware Ver= " + Sys.GetFirmwareVersion(@ref).ToString());
-            flag2 = HSIO.HS_SetAIScanParam(@ref, analogInputChannel, analogInputGain, analogInputTriggerMode, analogInputSampleRate, analogInputTargetCount, analogInputIsExtClock, analogInputEnableExtStart);
+            Console.WriteLine("ET7H16 Firmware Ver= " + Sys.GetFirmwareVersion(hDevice).ToString());
+            result = HSIO.HS_SetAIScanParam(hDevice, analogInputChannel, analogInputGain, analogInputTriggerMode, analogInputSampleRate, analogInputTargetCount, analogInputIsExtClock, analogInputEnableExtStart);
             // Read the settings back so the printout shows what the device accepted, not what was
             // requested.
-            HSIO.HS_GetAIScanParam(@ref, ref analogInputChannel, ref analogInputGain, ref analogInputTriggerMode, ref analogInputSampleRate, ref analogInputTargetCount, ref analogInputIsExtClock, ref analogInputEnableExtStart);
+            HSIO.HS_GetAIScanParam(hDevice, ref analogInputChannel, ref analogInputGain, ref analogInputTriggerMode, ref analogInputSampleRate, ref analogInputTargetCount, ref analogInputIsExtClock, ref analogInputEnableExtStart);
             Console.WriteLine("Ch=" + Conversions.ToString(analogInputChannel) + ",Gain=" + Conversions.ToString(analogInputGain) + ",TrigMode=" + Conversions.ToString(analogInputTriggerMode) + ",sampleRate=" + Conversions.ToString(analogInputSampleRate) + ",targetCnt=" + Conversions.ToString(analogInputTargetCount));
             int i = 0;
             do {
                 // Calibration is read at the gain just read back, for channels 0 to 7, matching
                 // the eight-slot arrays.
-                Config.HS_ReadGainOffset(@ref, i, analogInputGain, ref gain, ref offset);
-                array[i] = gain;
-                array2[i] = offset;
+                Config.HS_ReadGainOffset(hDevice, i, analogInputGain, ref gain, ref offset);
+                gains[i] = gain;
+                offsets[i] = offset;
                 Console.WriteLine("[ch" + Conversions.ToString(i) + "]Gain = " + Conversions.ToString(gain) + " , Offset = " + Conversions.ToString(offset));
-                i = checked(i + 1);
+                i++;
             }
             while (i <= 7);
-            if (!flag2) {
+            if (!result) {
                 Console.WriteLine("Error code1 0x" + ErrHandling.GetLastError().ToString("x8"));
-                Sys.HS_Device_Release(@ref);
+                Sys.HS_Device_Release(hDevice);
             }
             else {
-                flag2 = HSIO.HS_StartAIScan(@ref);
+                result = HSIO.HS_StartAIScan(hDevice);
                 // A failed start is reported and polling is skipped.
-                if (!flag2) {
+                if (!result) {
                     Console.WriteLine("Error code2 0x" + ErrHandling.GetLastError().ToString("x8"));
-                    flag4 = true;
+                    scanDone = true;
                 }
 
-                while (!flag4) {
-                    flag2 = HSIO.HS_GetAIBufferStatus(@ref, ref bufferStatus, ref systemTickCount);
+                while (!scanDone) {
+                    result = HSIO.HS_GetAIBufferStatus(hDevice, ref bufferStatus, ref dataCount);
                     // A failed status query retries at once with no delay or limit, so a lost
                     // device keeps this loop printing forever.
-                    if (!flag2) {
+                    if (!result) {
                         Console.WriteLine("Error code3 0x" + ErrHandling.GetLastError().ToString("x8"));
                         continue;
                     }
                     // Status above 2 with bit 8 set is treated as a buffer fault, so the wait ends
                     // without reading any samples.
                     if (bufferStatus > 2 && ((bufferStatus & 8) != 0)) {
-                        Console.WriteLine("BufferStatus Error<" + Conversions.ToString(bufferStatus) + ">," + Conversions.ToString(systemTickCount));
+                        Console.WriteLine("BufferStatus Error<" + Conversions.ToString(bufferStatus) + ">," + Conversions.ToString(dataCount));
                         break;
                     }
-                    // Stop waiting only once the tick count reaches the target and the status is
+                    // Stop waiting only once the data count reaches the target and the status is
                     // past 2; either alone keeps polling.
-                    if (systemTickCount >= analogInputTargetCount && bufferStatus > 2) {
-                        flag4 = true;
+                    if (dataCount >= analogInputTargetCount && bufferStatus > 2) {
+                        scanDone = true;
                     }
                 }
 
-                // Room for 16 floats per tick: a tick count of 10000 gives 160000 elements, and
+                // Room for 16 floats per counted value: a count of 10000 gives 160000 elements, and
                 // the checked cast throws if that passes int range.
-                float[] array3 = new float[checked((int)(unchecked((long)(ulong)systemTickCount * 16L - 1L) + 1))];
-                nread = HSIO.HS_GetAIBuffer(@ref, array3, systemTickCount);
-                HSIO.HS_StopAIScan(@ref);
-                Sys.HS_Device_Release(@ref);
+                float[] buffer = new float[checked((int)(dataCount * 16L))];
+                nread = HSIO.HS_GetAIBuffer(hDevice, buffer, dataCount);
+                HSIO.HS_StopAIScan(hDevice);
+                Sys.HS_Device_Release(hDevice);
                 Console.WriteLine("\r\nAP total read = " + Conversions.ToString(nread) + "\r\n");
             }
 
