@@ -22,15 +22,15 @@ namespace ET_2217H_AI_Log
 
             string ip = "";
 
-            bool chk1, chk2, chk3;
+            bool ok, ipEntered, stopCapture;
             bool validip = false;
 
             uint total = 0;
             uint BufferStatus = 0;
 
-            chk3 = false;
-            chk2 = false;
-            chk1 = false;
+            stopCapture = false;
+            ipEntered = false;
+            ok = false;
 
             int ch_enable = 1;
             int ch_type = 4;
@@ -45,7 +45,7 @@ namespace ET_2217H_AI_Log
 
             // Keeps asking until the input matches the IP pattern; nothing checks that a device
             // answers at that address.
-            while (!chk2)
+            while (!ipEntered)
             {
                 Console.WriteLine("Please Enter IP!!");
                 ip = Console.ReadLine();
@@ -58,7 +58,7 @@ namespace ET_2217H_AI_Log
                 }
                 else
                 {
-                    chk2 = true;
+                    ipEntered = true;
                     Thread.Sleep(100);
                 }
             }
@@ -88,10 +88,10 @@ namespace ET_2217H_AI_Log
                     Console.WriteLine("[ch{0}] Enable = {1} , Type = {2}", i, ch_enable, ch_type);
                 }
 
-                // chk1 is set to true here, so the error branch below never runs.
-                chk1 = true;
+                // ok is set to true here, so the error branch below never runs.
+                ok = true;
 
-                if (!chk1)
+                if (!ok)
                 {
                     Console.WriteLine("Error code1 0x" + HSDAQNet.ErrHandling.GetLastError().ToString("x8"));
                 }
@@ -99,21 +99,21 @@ namespace ET_2217H_AI_Log
                 {
                     Console.WriteLine(DateTime.Now);
 
-                    chk1 = HSDAQNet.DATALOG.HS_StartLogger(ptrDAQ, path, 1, mode);
-                    if (!chk1)
+                    ok = HSDAQNet.DATALOG.HS_StartLogger(ptrDAQ, path, 1, mode);
+                    if (!ok)
                     {
                         Console.WriteLine("Error code2 0x" + HSDAQNet.ErrHandling.GetLastError().ToString("x8"));
-                        chk3 = true;
+                        stopCapture = true;
                     }
 
                     Console.WriteLine("Press 'Q' to stop capturing data");
 
-                    while (!chk3)
+                    while (!stopCapture)
                     {
-                        chk1 = HSIO.HS_GetTotalSamplingStatus(ptrDAQ, ref total, ref BufferStatus);
+                        ok = HSIO.HS_GetTotalSamplingStatus(ptrDAQ, ref total, ref BufferStatus);
                         Console.Write(total + "\r");
 
-                        if (!chk1)
+                        if (!ok)
                         {
                             Console.WriteLine("Error code3 0x" + HSDAQNet.ErrHandling.GetLastError().ToString("x8"));
 
@@ -132,7 +132,7 @@ namespace ET_2217H_AI_Log
                         // Stops after 8000 samples (samplingRate 1000 times 8) have been counted.
                         if (total >= samplingRate * 8)
                         {
-                            chk3 = true;
+                            stopCapture = true;
                         }
 
                         if (Console.KeyAvailable)
@@ -141,7 +141,7 @@ namespace ET_2217H_AI_Log
                             key = Console.ReadKey(true);
                             if (key.Key == ConsoleKey.Q)
                             {
-                                chk3 = true;
+                                stopCapture = true;
                             }
                         }
                     }
@@ -158,9 +158,9 @@ namespace ET_2217H_AI_Log
 
                 int fileNum = 0;
                 IntPtr logHandle;
-                string dateTime1 = "";
-                string dateTime2 = "";
-                uint sampleRate = 0;
+                string startTime = "";
+                string dataTime = "";
+                uint sampleCount = 0;
                 string startLogFile = "";
 
                 Thread.Sleep(10);
@@ -174,18 +174,18 @@ namespace ET_2217H_AI_Log
                 {
                     logHandle = DATALOG.HS_LogFile_Open_byIndex(j, ref startLogFile);
 
-                    DATALOG.HS_GetLogFile_AIScanSampleInfo(logHandle, ref sampleRate, ref dateTime2, ref dateTime1);
+                    DATALOG.HS_GetLogFile_AIScanSampleInfo(logHandle, ref sampleCount, ref dataTime, ref startTime);
 
                     Console.WriteLine("Open file : " + startLogFile);
-                    // The array holds exactly sampleRate floats; with sampleRate 0 it is empty and
+                    // The array holds exactly sampleCount floats; with sampleCount 0 it is empty and
                     // indexing it below throws.
-                    float[] data = new float[sampleRate - 1 + 1];
-                    Console.WriteLine(sampleRate);
-                    HSDAQNet.DATALOG.HS_GetLogFile_AIData(logHandle, 0, sampleRate, data);
+                    float[] data = new float[sampleCount];
+                    Console.WriteLine(sampleCount);
+                    HSDAQNet.DATALOG.HS_GetLogFile_AIData(logHandle, 0, sampleCount, data);
 
                     int i;
                     // Prints the first 40 values, five rows of eight comma-separated readings;
-                    // this needs sampleRate of at least 40.
+                    // this needs sampleCount of at least 40.
                     for (i = 0; i <= 39; i++)
                     {
                         // A line break follows the last channel of each row, for example after
