@@ -24,12 +24,10 @@ Module Module1
 		'      |_ 		R9000.dll
 		'                         |-Kernel_R9000.sys
 
-		Dim sDevCFGName As String = ""
 		Dim bSts As Boolean
 		Dim uiBufferPointer As UInt16
 		Dim wTmpGain As UInt16
 		Dim iTmpOffset As Int16
-		Dim bBDRdy As Boolean
 		Dim bIsContinue As Int16
 		Dim bQuit As Boolean, bIpCorrect As Boolean, bStop As Boolean
 		Dim iTotalCntRead As UInt32
@@ -37,12 +35,12 @@ Module Module1
 		Dim wGainTbl(7) As UInt16
 		Dim iOffsetTbl(7) As Int16
 		Dim iAiChCount As Int16
-		Dim wAiChStart As Int16
+		Dim iAiGain As Int16
 		Dim dwSampleRate As Integer
 		Dim dwTargetCnt As UInt32
 		Dim iTrigMode As Int16
 		Dim iTrigSrc As Int16
-		Dim sStramStart As IntPtr
+		Dim hDevice As IntPtr
 		Dim kpKeyInfo As ConsoleKeyInfo
 		Dim dwBufPointer As UInt32
 
@@ -57,7 +55,7 @@ Module Module1
 		While bQuit = 0
 			WriteLine("Please Enter IP!!")
 			IpAddress = ReadLine()
-			bIpCorrect = Analog_Input_float_Scan.Module1.IsIP(IpAddress) 'IP check Is IP format =True or False
+			bIpCorrect = IsIP(IpAddress) 'IP check Is IP format =True or False
 			If bIpCorrect = False Then	'IP is wrong
 				WriteLine("Please enter the correct IP")
 			Else
@@ -66,32 +64,32 @@ Module Module1
 			End If
 		End While
 
-		sStramStart = HS_Device_Create(IpAddress)
+		hDevice = HS_Device_Create(IpAddress)
 
 		WriteLine("HSDAQ SDK Ver= " & GetSDKVersion().ToString())
-		WriteLine("ET7H16 Firmware Ver= " & GetFirmwareVersion(sStramStart).ToString())
+		WriteLine("ET7H16 Firmware Ver= " & GetFirmwareVersion(hDevice).ToString())
 
 		'Calling ET-xxxx Dyna-Link Functions ==>Start form this line.
 
 		iAiChCount = 8
-		wAiChStart = 0
+		iAiGain = 0
 		iTrigMode = 0
 		iTrigSrc = 0
 		bIsContinue = 0
 		dwSampleRate = 1000
 		dwTargetCnt = 0
 
-		bSts = HS_SetAIScanParam(sStramStart, iAiChCount, wAiChStart, iTrigMode, dwSampleRate, dwTargetCnt, bIsContinue, _
+		bSts = HS_SetAIScanParam(hDevice, iAiChCount, iAiGain, iTrigMode, dwSampleRate, dwTargetCnt, bIsContinue, _
 			iTrigSrc) 'Input Set Analog Scan Parameters 
 
-		HS_GetAIScanParam(sStramStart, iAiChCount, wAiChStart, iTrigMode, dwSampleRate, _
+		HS_GetAIScanParam(hDevice, iAiChCount, iAiGain, iTrigMode, dwSampleRate, _
 			dwTargetCnt, bIsContinue, iTrigSrc) 'Output[include input]
-		WriteLine("Ch=" & iAiChCount & ",Gain=" & wAiChStart & ",TrigMode=" & iTrigMode & ",sampleRate=" & dwSampleRate & ",targetCnt=" & dwTargetCnt)
+		WriteLine("Ch=" & iAiChCount & ",Gain=" & iAiGain & ",TrigMode=" & iTrigMode & ",sampleRate=" & dwSampleRate & ",targetCnt=" & dwTargetCnt)
 
 		For iLoop As Integer = 0 To 7
 			'Optional Step 1.1
 			'Get Each Channel Gain  & Offset calibration value form Firmware
-			HS_ReadGainOffset(sStramStart, iLoop, wAiChStart, wTmpGain, iTmpOffset)
+			HS_ReadGainOffset(hDevice, iLoop, iAiGain, wTmpGain, iTmpOffset)
 			wGainTbl(iLoop) = wTmpGain
 			iOffsetTbl(iLoop) = iTmpOffset
 			WriteLine("[ch" & iLoop & "]Gain = " & wTmpGain & " , Offset = " & iTmpOffset)
@@ -101,12 +99,12 @@ Module Module1
 		If bSts = 0 Then
 			Res = GetLastError()
 			WriteLine("Error code1 0x" + Res.ToString("x8"))
-			HS_Device_Release(sStramStart)
+			HS_Device_Release(hDevice)
 		Else
 			'---------------------------------------------------------------------------
 			'Step 3. Start Continue Analog Input Procedure
 			'---------------------------------------------------------------------------
-			bSts = HS_StartAIScan(sStramStart)		'Input One Parameter only
+			bSts = HS_StartAIScan(hDevice)		'Input One Parameter only
 			' A failed start is reported, and the polling loop below is skipped.
 			If bSts = 0 Then
 				Res = GetLastError()
@@ -115,7 +113,7 @@ Module Module1
 			End If
 			WriteLine("Press 'Q' to stop capturing data")
 			While (bStop = 0)
-				bSts = HS_GetAIBufferStatus(sStramStart, uiBufferPointer, dwBufPointer)
+				bSts = HS_GetAIBufferStatus(hDevice, uiBufferPointer, dwBufPointer)
 				' vbCr moves the cursor back so each new count overwrites the last one on the same
 				' line.
 				Write("{0}" & vbCr, dwBufPointer)
@@ -142,12 +140,12 @@ Module Module1
 
 			Dim Dyn_Buffer(((dwBufPointer * 16) - 1)) As Single	 'Param[3]array size
 			' Dyn_Buffer holds dwBufPointer * 16 Singles, so a count of 500 gives 8000 elements.
-			iTotalCntRead = HS_GetAIBuffer(sStramStart, Dyn_Buffer, dwBufPointer) 'Input Three parmeters ;Output Two values
+			iTotalCntRead = HS_GetAIBuffer(hDevice, Dyn_Buffer, dwBufPointer) 'Input Three parmeters ;Output Two values
 
-			' The scan is stopped before the device is released, and sStramStart must not be used
+			' The scan is stopped before the device is released, and hDevice must not be used
 			' after the release.
-			HS_StopAIScan(sStramStart)
-			HS_Device_Release(sStramStart)
+			HS_StopAIScan(hDevice)
+			HS_Device_Release(hDevice)
 
 			'Free resources
 			WriteLine(vbCrLf & "AP total read = " & iTotalCntRead & vbCrLf)
