@@ -17,29 +17,29 @@ namespace Digital_IO
         [STAThread]
         public static void Main()
         {
-            bool f = false;
-            bool g = false;
+            bool ipEntered = false;
+            bool validIp = false;
             ulong DI;
             ulong DO1;
             bool key = false;
             string ip = "";
-            bool isr;
+            bool quit;
             IntPtr hDevice;
             DI = 0;
             DO1 = 0;
 
-            while (!f)
+            while (!ipEntered)
             {
                 Console.WriteLine("Please Enter IP!!");
                 ip = Console.ReadLine();
-                g = IsIP(ip);
-                if (!g)
+                validIp = IsIP(ip);
+                if (!validIp)
                 {
                     Console.WriteLine("Please enter the correct IP");
                 }
                 else
                 {
-                    f = true;
+                    ipEntered = true;
                     System.Threading.Thread.Sleep(100);
                 }
             }
@@ -75,15 +75,15 @@ namespace Digital_IO
             do
             {
                 // The flag is reset on every pass, so only a Q press ends the loop.
-                isr = false;
+                quit = false;
                 ConsoleKeyInfo Key1 = Console.ReadKey(true);
                 // Key names the physical key, so both q and Shift+Q match; the loop repeats until
                 // Q is pressed.
                 if (Key1.Key.ToString() == "Q")
                 {
-                    isr = true;
+                    quit = true;
                 }
-            } while (!isr);
+            } while (!quit);
         }
     }
 }
