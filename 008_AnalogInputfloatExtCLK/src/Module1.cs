@@ -26,10 +26,10 @@ namespace Analog_Input_float_Ext_CLK
 
             bool blRet;
             ushort wNowBufferStatus = 0;
-            ushort wNowOffset = 0;
+            ushort wNowGain = 0;
             uint dwNowScanIdx = 0u;
             uint dwReadCount;//output from getAIBuffer
-            short nNowGainOfs = 0;
+            short nNowOffset = 0;
             short nCfgChCount;
             uint dwTargetCnt = 20000;
             short nGainCode;
@@ -37,7 +37,7 @@ namespace Analog_Input_float_Ext_CLK
 
             short nPwmPulseCount = 20000;//trigger pwm for PulseCount value------>AI trigger
 
-            int nPwmPulseWidth = 30000;
+            int nSampleRate = 30000;
 
 
             bool bexit;
@@ -80,8 +80,8 @@ namespace Analog_Input_float_Ext_CLK
             nGainCode = 0;
             short nTrgMode = 1;
 
-            ushort[] aOffset = new ushort[8];
-            short[] aGain = new short[8];
+            ushort[] aGain = new ushort[8];
+            short[] aOffset = new short[8];
 
             short nTrigOutEn = 0;
             short nTrigOutLevel = 0;
@@ -91,22 +91,21 @@ namespace Analog_Input_float_Ext_CLK
             objstream.Close();
 
 
-            blRet = HSIO.HS_SetAIScanParam(hDevice, nCfgChCount, nGainCode, nTrgMode, nPwmPulseWidth, (uint)dwTargetCnt, nTrigOutEn, nTrigOutLevel);
+            blRet = HSIO.HS_SetAIScanParam(hDevice, nCfgChCount, nGainCode, nTrgMode, nSampleRate, dwTargetCnt, nTrigOutEn, nTrigOutLevel);
             // The parameters are read back from the device, so the line printed below shows what
             // the device accepted. This call overwrites dwTargetCnt, which later decides when
             // polling ends.
-            HSIO.HS_GetAIScanParam(hDevice, ref nCfgChCount, ref nGainCode, ref nTrgMode, ref nPwmPulseWidth, ref dwTargetCnt, ref nTrigOutEn, ref nTrigOutLevel);
-            Console.WriteLine("Ch=" + nCfgChCount + ",Gain=" + nGainCode + ",TrigMode=" + nTrgMode + ",sampleRate=" + nPwmPulseWidth + ",targetCnt=" + dwTargetCnt);
+            HSIO.HS_GetAIScanParam(hDevice, ref nCfgChCount, ref nGainCode, ref nTrgMode, ref nSampleRate, ref dwTargetCnt, ref nTrigOutEn, ref nTrigOutLevel);
+            Console.WriteLine("Ch=" + nCfgChCount + ",Gain=" + nGainCode + ",TrigMode=" + nTrgMode + ",sampleRate=" + nSampleRate + ",targetCnt=" + dwTargetCnt);
 
             //2-----------------------read Offset/Gain calibration from Module-----------------------
-            var loopTo = (int)7;
             // Offset and gain are read for each of the 8 channels using the gain code the device
             // reported. The values are stored but are not used later in this method.
-            for (int i = 0; i <= loopTo; i++)
+            for (int i = 0; i <= 7; i++)
             {
-                HSDAQNet.Config.HS_ReadGainOffset(hDevice, i, (int)nGainCode, ref wNowOffset, ref nNowGainOfs);
-                aOffset[i] = wNowOffset;
-                aGain[i] = nNowGainOfs;
+                HSDAQNet.Config.HS_ReadGainOffset(hDevice, i, nGainCode, ref wNowGain, ref nNowOffset);
+                aGain[i] = wNowGain;
+                aOffset[i] = nNowOffset;
             }
 
             //3-----------------------Start AIScan-----------------------
@@ -150,7 +149,7 @@ namespace Analog_Input_float_Ext_CLK
                         // Completion needs two things: the scan index has reached the target count
                         // (20000), and the status is above 2. Reaching the count alone does not
                         // end polling.
-                        if (dwNowScanIdx >= (int)dwTargetCnt & wNowBufferStatus > 2)
+                        if (dwNowScanIdx >= dwTargetCnt & wNowBufferStatus > 2)
                         {
                             flag = true;
                         }
@@ -192,10 +191,10 @@ namespace Analog_Input_float_Ext_CLK
                     Thread.Sleep(200);
                 }
                 //5-----------------------Read back all points from FIFO buffer-----------------------
-                var obBuffer = new float[(int)(((long)dwNowScanIdx) * 8 * 2 - 1) + 1];
+                var obBuffer = new float[dwNowScanIdx * 8 * 2];
                 // The count passed is the scan index last read while polling. After an early break
                 // it can be below the target.
-                dwReadCount = HSIO.HS_GetAIBuffer(hDevice, obBuffer, (uint)dwNowScanIdx);
+                dwReadCount = HSIO.HS_GetAIBuffer(hDevice, obBuffer, dwNowScanIdx);
 
                 //6-----------------------We want AD converter back to original status-----------------------
 
