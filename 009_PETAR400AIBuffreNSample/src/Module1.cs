@@ -28,41 +28,41 @@ namespace PETAR400_AI_Buffre_N_Sample
             short Ch;
             short GainCode;//0~10;請先參考[產品Datasheet#8 Analog Input]，內函以輸入的輸入範圍為主；ex:G0=±10V
             short TRIG_MODE;//0=TRIG_SOFT,請考慮到尚未開始AIScan所以須設AI_TRIG_SOFT;1=TRIG_POS_EDGE
-            int TRIG_LEVEL;//請參考[產品Datasheet#21 Trigger Mode]，ZT700=32000,HF為使用者設定範圍，若TRIG_MODE=AI_TRIG_SOFT則無須設定此參數
+            int SAMPLE_RATE;//取樣率 (S/s)
             uint TARGET_CNT;//讀取資料筆數 ex:SAMPLE_RATE 1000 -> 1s finish
             short ChBuf_Enable;//0=Use share buffer
             short ABort;
-            bool playDone;
-            bool Play2;
+            bool ipEntered;
+            bool scanDone;
             ushort BufferStatus = 0;
             uint readsize = 0;
-            bool readdone = false;
-            Play2 = false;
-            playDone = false;
+            bool ret = false;
+            scanDone = false;
+            ipEntered = false;
             Ch = AI_CH_CNT;
             uint totalsize = 0;
             GainCode = 0;
             uint bufSample = 0;
             TRIG_MODE = 0;
             TARGET_CNT = 10000;// 儲存1秒的資料量
-            TRIG_LEVEL = 32000; // 某個固定值
+            SAMPLE_RATE = 32000; // 某個固定值
             ChBuf_Enable = 0;
             ABort = 0;
             string IP = "";
             // Keeps asking until the line is a valid dotted IPv4 address, so HS_Device_Create only
             // ever gets a well-formed address.
-            while (!playDone)
+            while (!ipEntered)
             {
                 Console.WriteLine("Please Enter IP!!");
                 IP = Console.ReadLine();
-                readdone = IsIP(IP);
-                if (!readdone)
+                ret = IsIP(IP);
+                if (!ret)
                 {
                     Console.WriteLine("Please enter the correct IP");
                 }
                 else
                 {
-                    playDone = true;
+                    ipEntered = true;
                     Thread.Sleep(100);
                 }
             }
@@ -75,12 +75,12 @@ namespace PETAR400_AI_Buffre_N_Sample
             Console.WriteLine("Firmware Ver= " + GetFirmwareVersion(hsDevice));
             // The scan is started only if these parameters were accepted. On failure the device is
             // released without starting.
-            readdone = HS_SetAIScanParam(hsDevice, Ch, GainCode, TRIG_MODE, TRIG_LEVEL, TARGET_CNT, ChBuf_Enable, ABort);
+            ret = HS_SetAIScanParam(hsDevice, Ch, GainCode, TRIG_MODE, SAMPLE_RATE, TARGET_CNT, ChBuf_Enable, ABort);
             // The values are read back after setting, so the printout shows what the device holds
             // rather than what was requested.
-            HS_GetAIScanParam(hsDevice, ref Ch, ref GainCode, ref TRIG_MODE, ref TRIG_LEVEL, ref TARGET_CNT, ref ChBuf_Enable, ref ABort);
-            Console.WriteLine("Ch=" + Ch + ",Gain=" + GainCode + ",TrigMode=" + TRIG_MODE + ",sampleRate=" + TRIG_LEVEL + ",targetCnt=" + TARGET_CNT);
-            if (!readdone)//Setting parameters fail
+            HS_GetAIScanParam(hsDevice, ref Ch, ref GainCode, ref TRIG_MODE, ref SAMPLE_RATE, ref TARGET_CNT, ref ChBuf_Enable, ref ABort);
+            Console.WriteLine("Ch=" + Ch + ",Gain=" + GainCode + ",TrigMode=" + TRIG_MODE + ",sampleRate=" + SAMPLE_RATE + ",targetCnt=" + TARGET_CNT);
+            if (!ret)//Setting parameters fail
             {
                 long error = ErrHandling.GetLastError();
                 Console.WriteLine("Error code1 0x" + error.ToString("x8"));
@@ -88,23 +88,23 @@ namespace PETAR400_AI_Buffre_N_Sample
             }
             else
             {
-                readdone = HS_StartAIScan(hsDevice);
-                if (!readdone)
+                ret = HS_StartAIScan(hsDevice);
+                if (!ret)
                 {
                     long error = ErrHandling.GetLastError();
                     Console.WriteLine("Error code2 0x" + error.ToString("x8"));
-                    Play2 = true;
+                    scanDone = true;
                 }
-                while (!Play2)
+                while (!scanDone)
                 {
-                    readdone = HS_GetAIBufferStatus(hsDevice, ref BufferStatus, ref bufSample);
+                    ret = HS_GetAIBufferStatus(hsDevice, ref BufferStatus, ref bufSample);
                     // The array has one slot more than the buffered count. With checked, a
                     // bufSample of uint.MaxValue throws instead of wrapping to a length of 0.
-                    var x = new float[checked(bufSample + 1)];//儲存點數為bufsample = AISampleRate*timeout
+                    var aiData = new float[checked(bufSample + 1)];//儲存點數為bufsample = AISampleRate*timeout
                                                  //public int InBufCount;!! 單位是Byte=>(ex:八個Channel borad，
                                                  //	The Sample Count of data which is wrriten into Buffer
                                                  //	Ch_Count * AISampleRate * signalTime)
-                    if (!readdone)//Get AI buffer status fail
+                    if (!ret)//Get AI buffer status fail
                     {
                         long error = ErrHandling.GetLastError();
                         Console.WriteLine("Error code3 0x" + error.ToString("x8"));
@@ -124,14 +124,14 @@ namespace PETAR400_AI_Buffre_N_Sample
                             // exactly. Any other count just polls again.
                             if (bufSample == TARGET_CNT)
                             {
-                                readsize = HS_GetAIBuffer(hsDevice, x, TARGET_CNT);
+                                readsize = HS_GetAIBuffer(hsDevice, aiData, TARGET_CNT);
                                 // Checked addition throws on uint overflow rather than wrapping.
                                 totalsize = checked(totalsize + readsize);
                                 // A single read of TARGET_CNT samples must return all 10000
                                 // samples; a short read is reported and ends the loop.
                                 if (totalsize == TARGET_CNT)
                                 {
-                                    Play2 = true;
+                                    scanDone = true;
                                     break;
                                 }
                                 else
