@@ -14,7 +14,7 @@ namespace PETAR400_Analog_Threshold_Trigger {
 
         [STAThread]
         public static void Main() {
-            ushort TargetFun = 0;    // 0:AI    1:AO    2:CNT    3:DIO
+            ushort BufferStatus = 0;
             string DeviceIP = "";
             bool gTerminate = false;
             bool isIP_yes = false;
@@ -22,12 +22,12 @@ namespace PETAR400_Analog_Threshold_Trigger {
             uint NumberOfScans = 0;
 
             // Keeps asking until the input matches the IPv4 pattern. No other exit is offered.
-            while (!(gTerminate == true))
+            while (!gTerminate)
             {
                 Console.WriteLine("Please Enter IP!!");
                 DeviceIP = Console.ReadLine();
                 isIP_yes = IsIP(DeviceIP);
-                if (!(isIP_yes == true))
+                if (!isIP_yes)
                 {
                     Console.WriteLine("Please enter the correct IP");
                 }
@@ -43,10 +43,10 @@ namespace PETAR400_Analog_Threshold_Trigger {
             // end of either path.
             IntPtr ptr = Sys.HS_Device_Create(DeviceIP);
 
-            Console.WriteLine("Module Name= " + (Sys.HS_GetModelName(ptr)).ToString());
-            Console.WriteLine("HSDAQ Ver= " + (Sys.GetSDKVersion()).ToString());
-            Console.WriteLine("HSDAQNet Ver= " + (Sys.GetHSDAQNetVersion()).ToString());
-            Console.WriteLine("Firmware Ver= " + (Sys.GetFirmwareVersion(ptr)).ToString());
+            Console.WriteLine("Module Name= " + Sys.HS_GetModelName(ptr));
+            Console.WriteLine("HSDAQ Ver= " + Sys.GetSDKVersion());
+            Console.WriteLine("HSDAQNet Ver= " + Sys.GetHSDAQNetVersion());
+            Console.WriteLine("Firmware Ver= " + Sys.GetFirmwareVersion(ptr));
 
             
 
@@ -62,7 +62,7 @@ namespace PETAR400_Analog_Threshold_Trigger {
             short Timebase = 0;                  // 時間基底的單位選擇，0：ms；1：μs；2：ns；4：0.25 ns. Note that the default value is 0即：ms
             short ClkCtrl = 0;
 
-            bool b = HSDAQNet.HSIO.HS_SetAIScanParam(ptr, (short)Ch, Gain, TrigMode, (int)sampleRate, targetCnt, Timebase, ClkCtrl);
+            bool ret = HSDAQNet.HSIO.HS_SetAIScanParam(ptr, Ch, Gain, TrigMode, sampleRate, targetCnt, Timebase, ClkCtrl);
 
 
             // Reads the scan settings back into the same variables, so later uses of Ch, TrigMode,
@@ -88,26 +88,26 @@ namespace PETAR400_Analog_Threshold_Trigger {
             
             // Passing Ch lets the call use the first Ch entries of the ranges, levels and
             // hysteresis arrays. All three arrays hold four values, one for each of AI0 to AI3.
-            b = HSIO.HS_SetAIAnalogTriggerParam(ptr, Chs_List, ranges, levels, hysteresis, Ch, DelayCount, (uint)NumberOfScans, 0);
-            if (b == true)
+            ret = HSIO.HS_SetAIAnalogTriggerParam(ptr, Chs_List, ranges, levels, hysteresis, Ch, DelayCount, NumberOfScans, 0);
+            if (ret)
             {
-                b = HSIO.HS_StartAIScan(ptr);
-                if (!(b == true))
+                ret = HSIO.HS_StartAIScan(ptr);
+                if (!ret)
                 {
                     Console.WriteLine("Error code2 0x" + ErrHandling.GetLastError().ToString("x8"));
                 }
                 // Once started, loops until the buffer holds at least targetCnt samples. There is no
                 // timeout, so if the trigger never fires the loop polls forever, and a failing status
                 // call prints an error on every pass.
-                else while (!(false == true))
+                else while (true)
                 {
-                    b = HSIO.HS_GetAIBufferStatus(ptr, ref TargetFun, ref ReadCount);
-                    if (!(b == false))
+                    ret = HSIO.HS_GetAIBufferStatus(ptr, ref BufferStatus, ref ReadCount);
+                    if (ret)
                     {
                         if (ReadCount >= targetCnt)
                         {
                             HSIO.HS_GetAIBuffer(ptr, fDatas, targetCnt);
-                            Console.WriteLine("\r\nAP" + " total read = " + ReadCount + "\r\n");
+                            Console.WriteLine("\r\nAP total read = " + ReadCount + "\r\n");
                             break;
                         }
 
@@ -121,7 +121,7 @@ namespace PETAR400_Analog_Threshold_Trigger {
                 // Prints the first 400 values of fDatas, starting a new row after every Ch values.
                 // With Ch = 4 that gives 100 rows of four values, assuming Ch read back from the
                 // device is not zero, since the modulo would throw on zero.
-                for (int LoopCtr = 0, loopTo = 399; LoopCtr <= loopTo; LoopCtr++)
+                for (int LoopCtr = 0; LoopCtr <= 399; LoopCtr++)
                 { 
                     if ((LoopCtr + 1) % (Ch) == 0) {
                         Console.Write(fDatas[LoopCtr] + "\r\n");
@@ -149,7 +149,7 @@ namespace PETAR400_Analog_Threshold_Trigger {
             
             Console.WriteLine("Press 'Q' to quit program");
             // Ignores every key except Q, whether the run succeeded or failed.
-            while (!(Console.ReadKey(true).Key == ConsoleKey.Q))
+            while (Console.ReadKey(true).Key != ConsoleKey.Q)
             {
             };
         }
