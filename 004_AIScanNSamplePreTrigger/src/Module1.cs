@@ -40,8 +40,6 @@ namespace AI_Scan_N_Sample_PreTrigger
             bEnd = false;
             iOffset = 0;
             iGain = 0;
-            iGainCode = new ushort[8];
-            iOffset_S = new short[8];
 
             /////////////////////////////////////AI Scan parameters setting//////////////////////////////////////
             iChannel = 8;  // 8 analog input channels
@@ -207,7 +205,7 @@ namespace AI_Scan_N_Sample_PreTrigger
 
                 /////////////////////////////////////// Stop scanning ///////////////////////////////////////
 
-                float[] AI_Buffer = new float[((int)((AI_BufCnt * 8 * 2) - 1)) + 1];
+                float[] AI_Buffer = new float[AI_BufCnt * 8 * 2];
                 iRetrievedCount = 0;
 
                 // read AI buffer and return value in AI_Buffer(float data).
