@@ -1,5 +1,4 @@
 using System;
-using System.Security.Policy;
 using System.Runtime.InteropServices;
 
 namespace HSDAQNet {
@@ -49,8 +48,7 @@ namespace HSDAQNet {
             // string reflects that.
             GetSDKVersion(sdk_version);
 
-            string sVersion = MISC.WideString(sdk_version);
-            return sVersion;
+            return MISC.WideString(sdk_version);
         }
 
         public static string GetFirmwareVersion(IntPtr hobj)
@@ -61,8 +59,7 @@ namespace HSDAQNet {
             // This import returns nothing, so a failed read can only show up as buffer content.
             GetFirmwareVersion(hobj, cpu_version);
 
-            string sVersion = MISC.WideString(cpu_version);
-            return sVersion;
+            return MISC.WideString(cpu_version);
         }
 
         public static string GetHWFirmwareVersion(IntPtr hobj)
