@@ -6,7 +6,7 @@ namespace PETAR400_Analog_Threshold_Trigger.My {
     
     
     /// <summary>
-    ///mMy.Computer.
+    ///My.Computer.
     ///</summary>
     [global::System.CodeDom.Compiler.GeneratedCodeAttribute("MyTemplate", "8.0.0.0")]
     [global::System.ComponentModel.EditorBrowsableAttribute(global::System.ComponentModel.EditorBrowsableState.Never)]
