@@ -25,7 +25,7 @@ namespace ProgramTests
     public class ScanTests
     {
         [Fact]
-        public void Job3_NSampleScanReadsTheTargetCount()
+        public void NSampleScanReadsTheTargetCount()
         {
             using (var t = new Terminal("AnalogInputfloatScanNSample.exe"))
             {
@@ -36,7 +36,7 @@ namespace ProgramTests
         }
 
         [Fact]
-        public void Job9_ScanIsReadWhenTheBufferHoldsExactlyTheTarget()
+        public void ScanIsReadWhenTheBufferHoldsExactlyTheTarget()
         {
             using (var t = new Terminal("PETAR400AIBuffreNSample.exe"))
             {
@@ -48,7 +48,7 @@ namespace ProgramTests
         }
 
         [Fact]
-        public void Job7_DigitalOutputReadsBackWhatWasWritten()
+        public void DigitalOutputReadsBackWhatWasWritten()
         {
             using (var t = new Terminal("DigitalIO.exe"))
             {
@@ -102,19 +102,19 @@ namespace ProgramTests
         }
 
         [Fact]
-        public void Job4_PreTriggerScanCompletesOnTheI7088Signal()
+        public void PreTriggerScanCompletesOnTheI7088Signal()
         {
             NothingUntilTheKeyTriggers("AIScanNSamplePreTrigger.exe", "The signal is triggered", "AP total read = 30000");
         }
 
         [Fact]
-        public void Job8_ExternalClockScansOnTheI7088Pulses()
+        public void ExternalClockScansOnTheI7088Pulses()
         {
             NothingUntilTheKeyTriggers("AnalogInputfloatExtCLK.exe", "The external CLK signal is triggered", "AP total read = 20000");
         }
 
         [Fact]
-        public void Job10_ScanStartsWhereAI1FallsThroughTheThreshold()
+        public void ScanStartsWhereAI1FallsThroughTheThreshold()
         {
             using (var t = new Terminal("PETAR400AnalogThresholdTrigger.exe"))
             {
@@ -145,7 +145,7 @@ namespace ProgramTests
         }
 
         [Fact]
-        public void Job1_RawCodeLogIsReadBack()
+        public void RawCodeLogIsReadBack()
         {
             using (var t = new Terminal("AISoftwareTriggerLog.exe"))
             {
@@ -159,7 +159,7 @@ namespace ProgramTests
         }
 
         [Fact]
-        public void Job2_FloatLogIsReadBack()
+        public void FloatLogIsReadBack()
         {
             using (var t = new Terminal("ET2217HAILog.exe"))
             {

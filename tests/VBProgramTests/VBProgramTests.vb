@@ -4,7 +4,7 @@
 Public Class VBProgramTests
 
     <Fact>
-    Public Sub Job5_ContinuousScanCountGrowsUntilQ()
+    Public Sub ContinuousScanCountGrowsUntilQ()
         Using t As New Terminal("AnalogInputfloatScan.exe")
             t.EnterIP()
             t.WaitFor("Press 'Q' to stop capturing data")
@@ -21,7 +21,7 @@ Public Class VBProgramTests
     End Sub
 
     <Fact>
-    Public Sub Job6_FourChannelLogIsReadBack()
+    Public Sub FourChannelLogIsReadBack()
         Using t As New Terminal("PETAR400AILogNSample.exe")
             t.EnterIP()
             t.WaitFor("Press 'Q' to quit program")
@@ -35,7 +35,7 @@ Public Class VBProgramTests
 
     ' /proc takes no new files, not even from root, so the logger cannot start there.
     <Fact>
-    Public Sub Job6_LoggerThatCannotStartIsNotWaitedFor()
+    Public Sub LoggerThatCannotStartIsNotWaitedFor()
         Using t As New Terminal("PETAR400AILogNSample.exe", "/proc")
             t.EnterIP()
             Dim output As String = t.WaitFor("Press 'Q' to quit program")
