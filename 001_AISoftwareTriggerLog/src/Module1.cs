@@ -192,8 +192,8 @@ namespace AI_SoftwareTrigger_Log
                     dataCnt = 0;
                     Offset = 0;
                     // Ch comes from the file's own configuration. If it is 0 the loop body never
-                    // runs, and checked turns an Int16 underflow into an exception.
-                    for (j = 0; j <= checked(Ch - 1); j++)
+                    // runs.
+                    for (j = 0; j <= Ch - 1; j++)
                     {
                         DATALOG.HS_GetLogFile_GainOffset(logFile, j, Gain, ref dataCnt, ref Offset);
                         Console.WriteLine(Conversions.ToString(j) + ",Gain= " + Conversions.ToString(dataCnt) + ",Offset= " + Conversions.ToString(Offset));
