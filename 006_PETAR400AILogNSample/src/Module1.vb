@@ -9,9 +9,9 @@ Module Module1
     Sub Main()
         Dim strIP As String = ""
         Dim bRet As Boolean
-        Dim retValue As Boolean = False
+        Dim bIpEntered As Boolean = False
         Dim bStopScan As Boolean = False
-        Dim IsConnectOK As Boolean = False
+        Dim bIpValid As Boolean = False
         Dim nCh As Int16
         Dim nRng As Int16
         Dim nTrigMode As Int16
@@ -21,7 +21,6 @@ Module Module1
         Dim nTargetCnt As UInt32
         Dim uTotalSamples As UInt32 = 0
         Dim uPauseAddr As UInt32 = 0
-        Dim ModuleStatus As UInt16
         Dim fpAIFilePath As String
         Dim hFile As IntPtr
         Dim nConfigCh As Int16
@@ -47,13 +46,13 @@ Module Module1
         nTotalFileNum = 1
 
         ' Asks again until IsIP accepts the text.
-        While retValue = False
+        While bIpEntered = False
             Console.WriteLine("Please Enter IP!!")
             strIP = Console.ReadLine()
-            IsConnectOK = IsIP(strIP)
+            bIpValid = IsIP(strIP)
 
-            If IsConnectOK = True Then
-                retValue = True
+            If bIpValid = True Then
+                bIpEntered = True
                 Thread.Sleep(100)
             Else
 
@@ -150,7 +149,6 @@ Module Module1
 
                 'Get File Info
                 Dim nFileType1 As Int32 = 0
-                ModuleStatus = 0
                 Dim bufferSIZE As UInt32 = 0
                 Dim nConfigSampleRate1 As Int32 = 0
                 Dim nConfigDataTransMethod1 As Int16 = 0
