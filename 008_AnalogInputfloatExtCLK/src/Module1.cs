@@ -128,8 +128,8 @@ namespace Analog_Input_float_Ext_CLK
                 }
                 Console.WriteLine("Press any key to trigger an external signal....");
                 // A failed start skips the polling.
-                bool flag = !blRet;
-                while (flag == false)
+                bool bScanDone = !blRet;
+                while (bScanDone == false)
                 {
                     blRet = HSIO.HS_GetAIBufferStatus(hDevice, ref wNowBufferStatus, ref dwNowScanIdx);
                     if (blRet == false)
@@ -151,7 +151,7 @@ namespace Analog_Input_float_Ext_CLK
                         // end polling.
                         if (dwNowScanIdx >= dwTargetCnt & wNowBufferStatus > 2)
                         {
-                            flag = true;
+                            bScanDone = true;
                         }
                     }
                     // A pressed key is read, so that each press fires one pulse burst.
